@@ -218,8 +218,7 @@ Partial Public Class Form1
                 ' remote copies were just deleted.
                 If optinsertsend.Checked = True Or mdbf = "person" Or mtab = "bank" Or mtab = "stor" Or mtab = "cashstor" _
                     Or mtab = "groupperson" _
-                    Or mtab = "kindperson" _
-                    Or mtab = "acckedmulti" Then
+                    Or mtab = "kindperson" Then
                     If mfldexport <> "" Then
                         mcmd += " and @mtab." + mfldexport + "<>1 "
                         ' Detail rows go only once their header row in mdbf is flagged exported.
