@@ -461,6 +461,7 @@ Partial Class Form1
         Me.btndelperson.TabIndex = 1093
         Me.btndelperson.Text = "مسح الاشخاص التى تخص الفرع فى المركز ومسح الاشخاص ماعدا مايخص الفرع فى الفرع "
         Me.btndelperson.UseVisualStyleBackColor = False
+        Me.btndelperson.Visible = False
         '
         'Form1
         '
