@@ -6,7 +6,7 @@ set -e
 cd "$(dirname "$0")"
 dotnet build ../src/autosendtoserver.vbproj -v q -nologo
 bash ../stubs/sqlserver/serve.sh "$PWD/data"
-trap 'kill $(cat data/server.pid) $xvfb 2>/dev/null' EXIT
+trap 'kill $(cat ../data/server.pid) $xvfb 2>/dev/null' EXIT
 if [ -z "$DISPLAY" ]; then Xvfb :99 -screen 0 1280x800x24 & xvfb=$!; export DISPLAY=:99; sleep 1; fi
 cd autosendtoserver
 mkdir -p c:/logs
