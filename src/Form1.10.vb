@@ -16,16 +16,16 @@ Partial Public Class Form1
     Sub send()
 
         Using con As New SqlConnection(localcomp)
-            con.Open()
-            Dim cmd As SqlCommand = con.CreateCommand()
-            ' Default of 300 seconds. A numeric textbox value replaces it, and Int truncates it,
-            ' so "120.7" gives 120. A value of 0 means no time limit in ADO.NET. A negative value
-            ' throws here, before the Try, so it does not reach txtmsgsend.
-            cmd.CommandTimeout = 300
-            If IsNumeric(txttimeoutsendrecv.Text) Then
-                cmd.CommandTimeout = Int(txttimeoutsendrecv.Text)
-            End If
             Try
+                con.Open()
+                Dim cmd As SqlCommand = con.CreateCommand()
+                ' Default of 300 seconds. A numeric textbox value replaces it, and Int truncates it,
+                ' so "120.7" gives 120. A value of 0 means no time limit in ADO.NET. A negative value
+                ' throws here, and the Catch below reports it in txtmsgsend.
+                cmd.CommandTimeout = 300
+                If IsNumeric(txttimeoutsendrecv.Text) Then
+                    cmd.CommandTimeout = Int(txttimeoutsendrecv.Text)
+                End If
                 cmd.Connection = con
                 Dim sql As String = ""
                 If mnudefbank = True Then
@@ -444,13 +444,13 @@ WHERE src.idprogramitems = @idprogramitems
         ' error.
         txtmsgrecv.Text = ""
         Using con As New SqlConnection(localcomp)
-            con.Open()
-            Dim cmd As SqlCommand = con.CreateCommand()
-            cmd.CommandTimeout = 300
-            If IsNumeric(txttimeoutsendrecv.Text) Then
-                cmd.CommandTimeout = Int(txttimeoutsendrecv.Text)
-            End If
             Try
+                con.Open()
+                Dim cmd As SqlCommand = con.CreateCommand()
+                cmd.CommandTimeout = 300
+                If IsNumeric(txttimeoutsendrecv.Text) Then
+                    cmd.CommandTimeout = Int(txttimeoutsendrecv.Text)
+                End If
                 cmd.Connection = con
                 Dim sql As String = ""
 
@@ -481,13 +481,13 @@ delete from person where idbranch<>@idbranch "
         ' Runs even if the local delete failed. It uses a fresh connection against the receive
         ' linked server, linkedbtnrecv rather than linkedbtnsend.
         Using con As New SqlConnection(localcomp)
-            con.Open()
-            Dim cmd As SqlCommand = con.CreateCommand()
-            cmd.CommandTimeout = 300
-            If IsNumeric(txttimeoutsendrecv.Text) Then
-                cmd.CommandTimeout = Int(txttimeoutsendrecv.Text)
-            End If
             Try
+                con.Open()
+                Dim cmd As SqlCommand = con.CreateCommand()
+                cmd.CommandTimeout = 300
+                If IsNumeric(txttimeoutsendrecv.Text) Then
+                    cmd.CommandTimeout = Int(txttimeoutsendrecv.Text)
+                End If
                 cmd.Connection = con
                 Dim sql As String = ""
 

@@ -210,10 +210,10 @@ Partial Public Class Form1
                     End If
 
                     ' mnuresturant is applied only when the subsystem id is 4. Under any other id
-                    ' its row is still fetched but leaves mnuresturant unchanged.
+                    ' its row leaves mnuresturant unchanged and sets mnusadr while that is False.
                     If sqlReader1("mnuname") = "mnuresturant" And Gidprogramitems = 4 Then
                         mnuresturant = sqlReader1("mnuvis")
-                    Else
+                    ElseIf sqlReader1("mnuname") = "mnuresturant" Then
                         If mnusadr = False Then
                             mnusadr = sqlReader1("mnuvis")
                         End If

@@ -147,7 +147,7 @@ Partial Public Class Form1
 
 
                             '1402.11.29
-                            If mtab = "invo_return_s" Or mtab = "invo_return_w" And mtab = "invo_s" And mtab = "invo_w" Then
+                            If mtab = "invo_return_s" Or mtab = "invo_return_w" Or mtab = "invo_s" Or mtab = "invo_w" Then
                                 mcmd += " delete editedinvo_s  WHERE idprogramitems=@idprogramitems AND idbranch=@idbranch " + Chr(13) + Chr(10) +
                  "OPTION(RECOMPILE) "
                             End If
@@ -296,7 +296,9 @@ Partial Public Class Form1
               Or mtab = "restsadr" Then
                     mcmd += " and @mdbf." + mfldexport + "=1 "
                 End If
-                If optinsertsend.Checked = True Then
+                If optinsertsend.Checked = True Or mdbf = "person" Or mtab = "bank" Or mtab = "stor" Or mtab = "cashstor" _
+                    Or mtab = "groupperson" _
+                    Or mtab = "kindperson" Then
                     If mfldnew <> "" Then
                         mcmd += " and @mdbf." + mfldnew + "=1 "
                     End If

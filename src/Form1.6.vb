@@ -213,23 +213,22 @@ Partial Public Class Form1
 
         End If
 
-        ' There is no Try here. An error from clearcachmem propagates out of the handler, and none
-        ' of the updates below run.
+        ' An error in clearcachmem is only logged by savrerr, and the updates below still run.
         clearcachmem()
 
 
         ' Each update gets its own connection and Try. A failure in one does not stop the next,
         ' but a later error message overwrites an earlier one in txtmsgrecv.
         Using scrq = New SqlConnection(localcomp)
-            scrq.Open()
-            Dim btxtinsert As SqlCommand = scrq.CreateCommand
-            ' Defaults to 300 seconds. A numeric box value overrides it, and Int truncates, so
-            ' "120.9" becomes 120.
-            btxtinsert.CommandTimeout = 300
-            If IsNumeric(txttimeoutsendrecv.Text) Then
-                btxtinsert.CommandTimeout = Int(txttimeoutsendrecv.Text)
-            End If
             Try
+                scrq.Open()
+                Dim btxtinsert As SqlCommand = scrq.CreateCommand
+                ' Defaults to 300 seconds. A numeric box value overrides it, and Int truncates, so
+                ' "120.9" becomes 120.
+                btxtinsert.CommandTimeout = 300
+                If IsNumeric(txttimeoutsendrecv.Text) Then
+                    btxtinsert.CommandTimeout = Int(txttimeoutsendrecv.Text)
+                End If
                 btxtinsert.Connection = scrq
                 Dim msql As String = ""
 
@@ -369,13 +368,13 @@ Partial Public Class Form1
         End Using
 
         Using scrq = New SqlConnection(localcomp)
-            scrq.Open()
-            Dim btxtinsert As SqlCommand = scrq.CreateCommand
-            btxtinsert.CommandTimeout = 300
-            If IsNumeric(txttimeoutsendrecv.Text) Then
-                btxtinsert.CommandTimeout = Int(txttimeoutsendrecv.Text)
-            End If
             Try
+                scrq.Open()
+                Dim btxtinsert As SqlCommand = scrq.CreateCommand
+                btxtinsert.CommandTimeout = 300
+                If IsNumeric(txttimeoutsendrecv.Text) Then
+                    btxtinsert.CommandTimeout = Int(txttimeoutsendrecv.Text)
+                End If
                 btxtinsert.Connection = scrq
                 Dim msql As String = ""
 
@@ -454,13 +453,13 @@ UPDATE mainunits SET
         End Using
 
         Using scrq = New SqlConnection(localcomp)
-            scrq.Open()
-            Dim btxtinsert As SqlCommand = scrq.CreateCommand
-            btxtinsert.CommandTimeout = 300
-            If IsNumeric(txttimeoutsendrecv.Text) Then
-                btxtinsert.CommandTimeout = Int(txttimeoutsendrecv.Text)
-            End If
             Try
+                scrq.Open()
+                Dim btxtinsert As SqlCommand = scrq.CreateCommand
+                btxtinsert.CommandTimeout = 300
+                If IsNumeric(txttimeoutsendrecv.Text) Then
+                    btxtinsert.CommandTimeout = Int(txttimeoutsendrecv.Text)
+                End If
                 btxtinsert.Connection = scrq
                 Dim msql As String = ""
 
@@ -514,13 +513,13 @@ WHERE f.fcodeunit IS NULL;
 
 
         Using scrq = New SqlConnection(localcomp)
-            scrq.Open()
-            Dim btxtinsert As SqlCommand = scrq.CreateCommand
-            btxtinsert.CommandTimeout = 300
-            If IsNumeric(txttimeoutsendrecv.Text) Then
-                btxtinsert.CommandTimeout = Int(txttimeoutsendrecv.Text)
-            End If
             Try
+                scrq.Open()
+                Dim btxtinsert As SqlCommand = scrq.CreateCommand
+                btxtinsert.CommandTimeout = 300
+                If IsNumeric(txttimeoutsendrecv.Text) Then
+                    btxtinsert.CommandTimeout = Int(txttimeoutsendrecv.Text)
+                End If
                 btxtinsert.Connection = scrq
                 Dim msql As String = ""
 
@@ -623,10 +622,10 @@ UPDATE extracode SET
 
         Try
 
-            ' This test connection logs in as sa and runs before the local catalogue is touched.
-            ' An unreachable server therefore leaves any existing link in place instead of
-            ' dropping it.
-            Using connection4 As New SqlConnection("server=" & mipimportexport & "\" & Gserverinstant & ";User ID=sa;Password=" & Gserverinstantpass & ";Connect Timeout=60")
+            ' This test connection logs in as the link's remote user and runs before the local
+            ' catalogue is touched. An unreachable server therefore leaves any existing link in
+            ' place instead of dropping it.
+            Using connection4 As New SqlConnection("server=" & mipimportexport & "\" & Gserverinstant & ";User ID=" & Gserverinstantiduser & ";Password=" & Gserverinstantpass & ";Connect Timeout=60")
                 connection4.Open()
 
                 connection4.Close()
@@ -801,12 +800,12 @@ UPDATE extracode SET
 
     Private Sub txtinterevalrecv_LostFocus(sender As Object, e As EventArgs) Handles txtinterevalrecv.LostFocus
         ' The value is in milliseconds, so "60000" means one minute. Timer.Interval rejects 0 or
-        ' negative values with an exception.
-        If IsNumeric(txtinterevalrecv.Text) Then Timerrecv.Interval = txtinterevalrecv.Text
+        ' negative values with an exception, so those are ignored.
+        If IsNumeric(txtinterevalrecv.Text) AndAlso Val(txtinterevalrecv.Text) >= 1 Then Timerrecv.Interval = txtinterevalrecv.Text
     End Sub
 
     Private Sub txtinterevalsend_LostFocus(sender As Object, e As EventArgs) Handles txtinterevalsend.LostFocus
-        If IsNumeric(txtinterevalsend.Text) Then Timersend.Interval = txtinterevalsend.Text
+        If IsNumeric(txtinterevalsend.Text) AndAlso Val(txtinterevalsend.Text) >= 1 Then Timersend.Interval = txtinterevalsend.Text
     End Sub
 
     Private Sub Form1_Shown(sender As Object, e As EventArgs) Handles Me.Shown
@@ -828,9 +827,13 @@ UPDATE extracode SET
 DBCC DROPCLEANBUFFERS;
 DBCC FREEPROCCACHE; "
 
-            connection.Open()
-            Dim command As New SqlCommand(msql, connection)
-            command.ExecuteNonQuery()
+            Try
+                connection.Open()
+                Dim command As New SqlCommand(msql, connection)
+                command.ExecuteNonQuery()
+            Catch ex As Exception
+                savrerr(Me.Name, ex.ToString)
+            End Try
 
 
         End Using

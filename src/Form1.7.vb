@@ -61,9 +61,12 @@ Partial Public Class Form1
             ' An empty or fully exported table gives DBNull for both values, which leaves them at
             ' 0 and skips the copy. An id of 0 at either end also skips it.
             If maxidd <> 0 And minidd <> 0 Then
-                ' The copy takes every row whose id lies between the bounds, whether flagged or
-                ' not.
+                ' The copy takes the rows whose id lies between the bounds and, in insert or bulk
+                ' mode, that are not flagged yet.
                 mywhere = " where @mdbf.@midfld>=" & minidd & " and @mdbf.@midfld<=" & maxidd
+                If (optinsertrecv.Checked Or chkusebulkrecv.Checked) And mfldexport <> "" Then
+                    mywhere = mywhere & " and (@mdbf." & mfldexport & " is null or @mdbf." & mfldexport & "=0) "
+                End If
                 Using dbnewrow As New SqlConnection(remotecomp)
                     Dim mysql As String
                     mysql = "SELECT " & mflds & " FROM @mtab @leftjoin " & mywhere
@@ -136,85 +139,85 @@ Partial Public Class Form1
     ''' </summary>
     Public Sub ment(mtab As String)
         Try
-            Dim mysqllocalcomp As SqlConnection
-            mysqllocalcomp = New SqlConnection(localcomp)
-            mysqllocalcomp.Open()
-            Dim cmd As SqlCommand = mysqllocalcomp.CreateCommand()
-            cmd.CommandTimeout = 300
-            cmd.Connection = mysqllocalcomp
-            Dim mquery As String
-            mquery = ""
+            Using mysqllocalcomp As New SqlConnection(localcomp)
+                mysqllocalcomp.Open()
+                Dim cmd As SqlCommand = mysqllocalcomp.CreateCommand()
+                cmd.CommandTimeout = 300
+                cmd.Connection = mysqllocalcomp
+                Dim mquery As String
+                mquery = ""
 
-            ' Rebuilds the local extracode from every remote row flagged for this branch, read
-            ' through the linked server. Rows the branch received earlier are dropped first.
-            If mtab = "extracode" Then
-                mquery = " Delete from extracode ; "
-                mquery = mquery & " " & vbCrLf &
-                    "                SET IDENTITY_INSERT extracode ON" & vbCrLf &
-                    "                ;" & vbCrLf &
-                    "                INSERT INTO extracode (id" & vbCrLf &
-                    "                ,iddet" & vbCrLf &
-                    "                ,idunit" & vbCrLf &
-                    "                ,idextracode" & vbCrLf &
-                    "                ,fcodeunit" & vbCrLf &
-                    "                ,fusefortaxapi" & vbCrLf &
-                    "                ) " & vbCrLf &
-                    "                      SELECT" & vbCrLf &
-                    "                " & vbTab & "  id" & vbCrLf &
-                    "                ,iddet" & vbCrLf &
-                    "                ,idunit" & vbCrLf &
-                    "                ,idextracode" & vbCrLf &
-                    "                ,fcodeunit" & vbCrLf &
-                    "                ,fusefortaxapi" & vbCrLf &
-                    "                      FROM @mdffrom.dbo.extracode fromextracode" & vbCrLf &
-                    "                " & vbTab & "  where fromextracode.fexported@idbranch=1" & vbCrLf &
-                    "                ;" & vbCrLf &
-                    "                       SET IDENTITY_INSERT extracode OFF "
-                ' Without IDENTITY_INSERT ON, inserting explicit ids into an identity column is
-                ' rejected.
-                If GchkremoveIDENTITY_INSERT Then
-                    mquery = mquery.Replace("SET IDENTITY_INSERT extracode ON", "")
-                    mquery = mquery.Replace("SET IDENTITY_INSERT extracode OFF", "")
-                End If
-            End If
-
-            ' Sets the branch flag on remote rows whose key already exists locally, so later runs
-            ' skip them. The alias names come from @tab, for example frommain and tomain.
-            If mtab = "kind" Or mtab = "main" Or mtab = "maincolor" Or mtab = "mainsize" Or mtab = "mainfarz" Or mtab = "mainunits" Or mtab = "maindet" Then
-
-                mquery = "UPDATE @mdffrom.dbo.@tab " & vbCrLf &
-                    " SET " & vbCrLf &
-                    "  fexported@idbranch=1" & vbCrLf &
-                    " From @tab from@tab" & vbCrLf &
-                    " inner JOIN @mdffrom.dbo.@tab to@tab ON to@tab.idkind=from@tab.idkind "
-                ' Replace changes both sides of the ON clause to the table's key column.
-                If mtab = "main" Then
-                    mquery = mquery.Replace("idkind", "idname")
-                End If
-                If mtab = "maincolor" Then
-                    mquery = mquery.Replace("idkind", "idcolor")
-                End If
-                If mtab = "mainsize" Then
-                    mquery = mquery.Replace("idkind", "idsize")
-                End If
-                If mtab = "mainfarz" Then
-                    mquery = mquery.Replace("idkind", "idfarz")
-                End If
-                If mtab = "mainunits" Then
-                    mquery = mquery.Replace("idkind", "id")
-                End If
-                If mtab = "maindet" Then
-                    mquery = mquery.Replace("idkind", "iddet")
+                ' Rebuilds the local extracode from every remote row flagged for this branch, read
+                ' through the linked server. Rows the branch received earlier are dropped first.
+                If mtab = "extracode" Then
+                    mquery = " Delete from extracode ; "
+                    mquery = mquery & " " & vbCrLf &
+                        "                SET IDENTITY_INSERT extracode ON" & vbCrLf &
+                        "                ;" & vbCrLf &
+                        "                INSERT INTO extracode (id" & vbCrLf &
+                        "                ,iddet" & vbCrLf &
+                        "                ,idunit" & vbCrLf &
+                        "                ,idextracode" & vbCrLf &
+                        "                ,fcodeunit" & vbCrLf &
+                        "                ,fusefortaxapi" & vbCrLf &
+                        "                ) " & vbCrLf &
+                        "                      SELECT" & vbCrLf &
+                        "                " & vbTab & "  id" & vbCrLf &
+                        "                ,iddet" & vbCrLf &
+                        "                ,idunit" & vbCrLf &
+                        "                ,idextracode" & vbCrLf &
+                        "                ,fcodeunit" & vbCrLf &
+                        "                ,fusefortaxapi" & vbCrLf &
+                        "                      FROM @mdffrom.dbo.extracode fromextracode" & vbCrLf &
+                        "                " & vbTab & "  where fromextracode.fexported@idbranch=1" & vbCrLf &
+                        "                ;" & vbCrLf &
+                        "                       SET IDENTITY_INSERT extracode OFF "
+                    ' Without IDENTITY_INSERT ON, inserting explicit ids into an identity column is
+                    ' rejected.
+                    If GchkremoveIDENTITY_INSERT Then
+                        mquery = mquery.Replace("SET IDENTITY_INSERT extracode ON", "")
+                        mquery = mquery.Replace("SET IDENTITY_INSERT extracode OFF", "")
+                    End If
                 End If
 
-            End If
+                ' Sets the branch flag on remote rows whose key already exists locally, so later runs
+                ' skip them. The alias names come from @tab, for example frommain and tomain.
+                If mtab = "kind" Or mtab = "main" Or mtab = "maincolor" Or mtab = "mainsize" Or mtab = "mainfarz" Or mtab = "mainunits" Or mtab = "maindet" Then
 
-            ' @mdffrom contains no @tab, so this order leaves the database name intact.
-            mquery = mquery.Replace("@mdffrom", "linkedbtnrecv." & Me.mdbimportexport)
-            mquery = mquery.Replace("@idbranch", Gidbranch)
-            mquery = mquery.Replace("@tab", mtab)
-            cmd.CommandText = mquery
-            cmd.ExecuteNonQuery()
+                    mquery = "UPDATE @mdffrom.dbo.@tab " & vbCrLf &
+                        " SET " & vbCrLf &
+                        "  fexported@idbranch=1" & vbCrLf &
+                        " From @tab from@tab" & vbCrLf &
+                        " inner JOIN @mdffrom.dbo.@tab to@tab ON to@tab.idkind=from@tab.idkind "
+                    ' Replace changes both sides of the ON clause to the table's key column.
+                    If mtab = "main" Then
+                        mquery = mquery.Replace("idkind", "idname")
+                    End If
+                    If mtab = "maincolor" Then
+                        mquery = mquery.Replace("idkind", "idcolor")
+                    End If
+                    If mtab = "mainsize" Then
+                        mquery = mquery.Replace("idkind", "idsize")
+                    End If
+                    If mtab = "mainfarz" Then
+                        mquery = mquery.Replace("idkind", "idfarz")
+                    End If
+                    If mtab = "mainunits" Then
+                        mquery = mquery.Replace("idkind", "id")
+                    End If
+                    If mtab = "maindet" Then
+                        mquery = mquery.Replace("idkind", "iddet")
+                    End If
+
+                End If
+
+                ' @mdffrom contains no @tab, so this order leaves the database name intact.
+                mquery = mquery.Replace("@mdffrom", "linkedbtnrecv." & Me.mdbimportexport)
+                mquery = mquery.Replace("@idbranch", Gidbranch)
+                mquery = mquery.Replace("@tab", mtab)
+                cmd.CommandText = mquery
+                cmd.ExecuteNonQuery()
+            End Using
         Catch ex As Exception
             txtmsgrecv.Text = ex.Message
         End Try
@@ -225,29 +228,29 @@ Partial Public Class Form1
     ''' </summary>
     Public Function createxportbranchremot() As String
         Try
-            Dim mysqlremotecomp As SqlConnection
-            mysqlremotecomp = New SqlConnection(remotecomp)
-            mysqlremotecomp.Open()
-            Dim cmd As SqlCommand = mysqlremotecomp.CreateCommand()
-            cmd.CommandTimeout = 300
-            If IsNumeric(txttimeoutsendrecv.Text) Then
-                cmd.CommandTimeout = Int(txttimeoutsendrecv.Text)
-            End If
-            cmd.Connection = mysqlremotecomp
-            cmd.CommandText = "USE [" & Me.mdbimportexport & "];   " & vbCrLf &
-                "ALTER TABLE kind ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
-                "ALTER TABLE main ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
-                "ALTER TABLE maincolor ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
-                "ALTER TABLE mainsize ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
-                "ALTER TABLE mainfarz ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
-                "ALTER TABLE maindet ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
-                "ALTER TABLE mainunits ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
-                "ALTER TABLE extracode ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
-                vbCrLf
-            cmd.CommandText = cmd.CommandText.Replace("@idbranch", Gidbranch)
+            Using mysqlremotecomp As New SqlConnection(remotecomp)
+                mysqlremotecomp.Open()
+                Dim cmd As SqlCommand = mysqlremotecomp.CreateCommand()
+                cmd.CommandTimeout = 300
+                If IsNumeric(txttimeoutsendrecv.Text) Then
+                    cmd.CommandTimeout = Int(txttimeoutsendrecv.Text)
+                End If
+                cmd.Connection = mysqlremotecomp
+                cmd.CommandText = "USE [" & Me.mdbimportexport & "];   " & vbCrLf &
+                    "ALTER TABLE kind ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
+                    "ALTER TABLE main ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
+                    "ALTER TABLE maincolor ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
+                    "ALTER TABLE mainsize ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
+                    "ALTER TABLE mainfarz ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
+                    "ALTER TABLE maindet ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
+                    "ALTER TABLE mainunits ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
+                    "ALTER TABLE extracode ADD [fexported@idbranch] [bit] NULL       " & vbCrLf &
+                    vbCrLf
+                cmd.CommandText = cmd.CommandText.Replace("@idbranch", Gidbranch)
 
-            cmd.ExecuteNonQuery()
-            Return "ok"
+                cmd.ExecuteNonQuery()
+                Return "ok"
+            End Using
         Catch ex As Exception
             ' SQL Server raises this when the column already exists, so a repeated run counts as
             ' success.
@@ -264,22 +267,22 @@ Partial Public Class Form1
     ''' </summary>
     Public Sub updateexportbranchfirsrowkind()
         Try
-            Dim mysqlremotecomp As SqlConnection
-            mysqlremotecomp = New SqlConnection(remotecomp)
-            mysqlremotecomp.Open()
-            Dim cmd As SqlCommand = mysqlremotecomp.CreateCommand()
-            cmd.CommandTimeout = 300
-            If IsNumeric(txttimeoutsendrecv.Text) Then
-                cmd.CommandTimeout = Int(txttimeoutsendrecv.Text)
-            End If
-            cmd.Connection = mysqlremotecomp
-            cmd.CommandText = "USE [" & Me.mdbimportexport & "];   " & vbCrLf &
-                "update kind set [fexported@idbranch]=1 where idkind=1 or idkind>=61 and idkind<=66 or idkind>=68 and idkind<=74 or idkind=103 "
+            Using mysqlremotecomp As New SqlConnection(remotecomp)
+                mysqlremotecomp.Open()
+                Dim cmd As SqlCommand = mysqlremotecomp.CreateCommand()
+                cmd.CommandTimeout = 300
+                If IsNumeric(txttimeoutsendrecv.Text) Then
+                    cmd.CommandTimeout = Int(txttimeoutsendrecv.Text)
+                End If
+                cmd.Connection = mysqlremotecomp
+                cmd.CommandText = "USE [" & Me.mdbimportexport & "];   " & vbCrLf &
+                    "update kind set [fexported@idbranch]=1 where idkind=1 or idkind>=61 and idkind<=66 or idkind>=68 and idkind<=74 or idkind=103 "
 
-            cmd.CommandText = cmd.CommandText.Replace("@idbranch", Gidbranch)
+                cmd.CommandText = cmd.CommandText.Replace("@idbranch", Gidbranch)
 
-            cmd.ExecuteNonQuery()
+                cmd.ExecuteNonQuery()
 
+            End Using
         Catch ex As Exception
         End Try
     End Sub

@@ -25,15 +25,14 @@ Partial Public Class Form1
         End If
 
         Using cn As New SqlConnection(localcomp)
-            cn.Open()
-            Dim cmd As SqlCommand = cn.CreateCommand
-            ' Int drops the fraction, so "90.8" gives 90, and 0 makes ADO.NET wait without limit.
-            cmd.CommandTimeout = 300
-            If IsNumeric(txttimeoutsendrecv.Text) Then
-                cmd.CommandTimeout = CInt(Int(txttimeoutsendrecv.Text))
-            End If
-
             Try
+                cn.Open()
+                Dim cmd As SqlCommand = cn.CreateCommand
+                ' Int drops the fraction, so "90.8" gives 90, and 0 makes ADO.NET wait without limit.
+                cmd.CommandTimeout = 300
+                If IsNumeric(txttimeoutsendrecv.Text) Then
+                    cmd.CommandTimeout = CInt(Int(txttimeoutsendrecv.Text))
+                End If
                 cmd.Connection = cn
 
                 Dim sqlc As String = ""

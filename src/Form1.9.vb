@@ -11,18 +11,18 @@ Partial Public Class Form1
     ''' </summary>
     Sub recv()
         Using connectionB As New SqlConnection(localcomp)
-            connectionB.Open()
-            Dim commandaccked As SqlCommand = connectionB.CreateCommand
-            ' Starts at 300 seconds and is overridden by a numeric entry. Int truncates, so
-            ' "120.7" gives 120. SqlCommand treats 0 as no limit and rejects a negative value, and
-            ' that exception is raised before the Try below.
-            commandaccked.CommandTimeout = 300
-            If IsNumeric(txttimeoutsendrecv.Text) Then
-                commandaccked.CommandTimeout = Int(txttimeoutsendrecv.Text)
-            End If
-            ' No transaction wraps either batch. Statements that finished before an error stay
-            ' applied. A failure in the first batch also skips the second.
             Try
+                connectionB.Open()
+                Dim commandaccked As SqlCommand = connectionB.CreateCommand
+                ' Starts at 300 seconds and is overridden by a numeric entry. Int truncates, so
+                ' "120.7" gives 120. SqlCommand treats 0 as no limit and rejects a negative value,
+                ' which the Catch below reports.
+                commandaccked.CommandTimeout = 300
+                If IsNumeric(txttimeoutsendrecv.Text) Then
+                    commandaccked.CommandTimeout = Int(txttimeoutsendrecv.Text)
+                End If
+                ' No transaction wraps either batch. Statements that finished before an error stay
+                ' applied. A failure in the first batch also skips the second.
                 commandaccked.Connection = connectionB
                 Dim qrry As String
                 qrry = ""

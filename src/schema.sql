@@ -2383,6 +2383,21 @@ CREATE TABLE editedinvo_return_s (
     idbranch bigint
 );
 
+CREATE TABLE editedinvo_return_w (
+    idprogramitems bigint,
+    idbranch bigint
+);
+
+CREATE TABLE editedinvo_s (
+    idprogramitems bigint,
+    idbranch bigint
+);
+
+CREATE TABLE editedinvo_w (
+    idprogramitems bigint,
+    idbranch bigint
+);
+
 CREATE TABLE editedcost (
     idprogramitems bigint,
     idbranch bigint

@@ -159,6 +159,9 @@ Public Class ConfigTests
             Assert.Equal({"1 4"}, Rows(h.HeadOffice, "select idprogramitems, idbranch from personcr"))
             Assert.Equal(2, Rows(h.Branch, "select * from person").Length)
             Assert.Equal(2, Rows(h.HeadOffice, "select * from person").Length)
+            f.txttimeoutsendrecv.Text = "-5"
+            f.btndelperson.PerformClick()
+            Assert.All(f.txtmsgrecv.Text.Split({vbCrLf}, StringSplitOptions.None), Sub(line) Assert.Contains("CommandTimeout", line))
         End Using
     End Sub
 

@@ -167,6 +167,19 @@ Public Class ReceiveTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LocalServerGoneIsReportedAndLogged()
+        Using h As New Harness()
+            Dim f = h.Start()
+            For Each name In {"localcomp", "localserver"}
+                GetType(Form1).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(f, "server=127.0.0.2;User ID=sa;Password=x;Connect Timeout=2")
+            Next
+            f.btnrecv.PerformClick()
+            Assert.Contains(" sub recv ", f.txtmsgrecv.Text)
+            Assert.Single(h.Logs())
+        End Using
+    End Sub
+
     ''' <summary>The branch's fexported3 columns at head office, as createxportbranchremot adds them.</summary>
     Private Shared Sub AddFlagColumns(ho As String)
         For Each t In {"kind", "main", "maincolor", "mainsize", "mainfarz", "maindet", "mainunits", "extracode"}

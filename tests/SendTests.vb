@@ -35,6 +35,7 @@ Public Class SendTests
             Harness.Exec(h.HeadOffice, "insert into acckedmulti (idprogramitems, idbranch, idkedmulti) values (1, 3, 9), (1, 4, 9)")
             Harness.Exec(h.HeadOffice, "insert into editedsadr (idprogramitems, idbranch) values (1, 3), (1, 4)")
             Harness.Exec(h.HeadOffice, "insert into editedcost (idprogramitems, idbranch) values (1, 3), (1, 4)")
+            Harness.Exec(h.HeadOffice, "insert into editedinvo_s (idprogramitems, idbranch) values (1, 3), (1, 4)")
             Harness.Exec(h.Branch, "insert into invo_s (idprogramitems, idbranch, idno_s, fnew, fexported) values (1, 3, 1, 1, 1), (1, 3, 2, 1, 0), (1, 3, 3, 0, 0)")
             Harness.Exec(h.Branch, "insert into sadr (idprogramitems, idbranch, idsadr, idno_s, fexported) values (1, 3, 1, 1, 1), (1, 3, 2, 2, 0), (1, 3, 3, 3, 0)")
             Harness.Exec(h.Branch, "insert into cost (idprogramitems, idbranch, famount, posted) values (1, 3, 10, 1), (1, 3, 20, 0)")
@@ -55,7 +56,7 @@ Public Class SendTests
             Assert.Equal({"3|1", "3|2", "3|3", "4|71"}, Rows(h.HeadOffice, "select idbranch, idsadr from sadr order by idbranch, idsadr"))
             Assert.Equal({"3|10", "3|20", "4|98"}, Rows(h.HeadOffice, "select idbranch, famount from cost order by idbranch, famount"))
             Assert.Equal({"3|1", "3|2", "4|9"}, Rows(h.HeadOffice, "select idbranch, idkedmulti from acckedmulti order by idbranch, idkedmulti"))
-            Assert.Equal({"4", "4"}, Rows(h.HeadOffice, "select idbranch from editedsadr union all select idbranch from editedcost"))
+            Assert.Equal({"4", "4", "4"}, Rows(h.HeadOffice, "select idbranch from editedsadr union all select idbranch from editedcost union all select idbranch from editedinvo_s"))
             Assert.Equal({"1|1", "2|1", "3|1"}, Rows(h.Branch, "select idno_s, fexported from invo_s order by idno_s"))
             Assert.Equal({"1", "1", "1"}, Rows(h.Branch, "select fexported from sadr"))
         End Using
@@ -83,6 +84,9 @@ Public Class SendTests
             Assert.Equal(f.btnsend.Text, f.txtmsgsend.Text)
             Assert.Equal({"here|1|1|1"}, Rows(h.HeadOffice, "select (select fbank from bank), (select count(*) from persondb), (select count(*) from personcr), (select count(*) from sadr)"))
             Assert.Equal({"1|1|1"}, Rows(h.Branch, "select (select fexported from bank), (select fglobal from persondb), (select fexported from sadr)"))
+            f.txttimeoutsendrecv.Text = "-5"
+            f.btnsend.PerformClick()
+            Assert.Contains(" sub send ", f.txtmsgsend.Text)
         End Using
     End Sub
 

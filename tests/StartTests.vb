@@ -32,6 +32,16 @@ Public Class StartTests
             Assert.Equal({1L, 61L, 103L}, flagged)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub AnotherMenusRightGivesNoSalesRight()
+        Using h As New Harness()
+            Harness.Exec(h.Branch, "insert into secmnu (iduser, idprogramitems, mnuname, mnuvis) values (7, 1, 'mnusadr', 0), (7, 1, 'mnuward', 1)")
+            h.Start()
+            Assert.True(h.Field("mnuward"))
+            Assert.False(h.Field("mnusadr"))
+        End Using
+    End Sub
 End Class
 Public Class OptionTests
     <Fact>
