@@ -95,9 +95,9 @@ Partial Public Class Form1
                                 ' match. Mappings are by name, so every listed column must exist
                                 ' locally under the same name.
                                 mflds = mflds.Replace(mtab & ".", "")
-                                Dim mresult As String() = mflds.Split(New String() {","}, StringSplitOptions.None)
-                                For index As Integer = 0 To mresult.Length - 1
-                                    bulkCopy.ColumnMappings.Add(mresult(index), mresult(index))
+                                Dim mcolumns As String() = mflds.Split(New String() {","}, StringSplitOptions.None)
+                                For index As Integer = 0 To mcolumns.Length - 1
+                                    bulkCopy.ColumnMappings.Add(mcolumns(index), mcolumns(index))
                                 Next
                                 connection.Open()
                                 bulkCopy.WriteToServer(sr)
@@ -126,10 +126,10 @@ Partial Public Class Form1
             End If
         Catch ex As Exception
             txtmsgrecv.Text = txtmsgrecv.Text & " " & ex.Message & " " & ex.Source
-            ' A duplicate key means some rows already exist locally, so ment reconciles the flags
-            ' for this table.
+            ' A duplicate key means some rows already exist locally, so syncreceivedrows
+            ' reconciles the flags for this table.
             If InStr(ex.Message, "duplicate key") > 0 Then
-                ment(mtab)
+                syncreceivedrows(mtab)
             End If
         End Try
     End Sub
@@ -137,7 +137,7 @@ Partial Public Class Form1
     ''' Only extracode and the seven main/kind tables build a query. For any other name the command
     ''' text stays empty, ExecuteNonQuery throws, and that message replaces the text in txtmsgrecv.
     ''' </summary>
-    Public Sub ment(mtab As String)
+    Public Sub syncreceivedrows(mtab As String)
         Try
             Using mysqllocalcomp As New SqlConnection(localcomp)
                 mysqllocalcomp.Open()

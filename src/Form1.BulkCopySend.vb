@@ -269,9 +269,9 @@ Partial Public Class Form1
                             ' share these names. A column qualified with another alias keeps its
                             ' prefix and will not map.
                             mflds = mflds.Replace(mtab + ".", "")
-                            Dim halit() As String = mflds.Split(New String() {","}, StringSplitOptions.None)
-                            For i As Integer = 0 To halit.Length - 1
-                                bulkcopy.ColumnMappings.Add(halit(i), halit(i))
+                            Dim mcolumns() As String = mflds.Split(New String() {","}, StringSplitOptions.None)
+                            For i As Integer = 0 To mcolumns.Length - 1
+                                bulkcopy.ColumnMappings.Add(mcolumns(i), mcolumns(i))
                             Next
                             ' The local connection stays open while the reader streams rows into
                             ' the remote connection.

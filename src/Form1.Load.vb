@@ -117,7 +117,7 @@ Partial Public Class Form1
         ' A failed receive link stops loading before the send link is tried and before options are
         ' reloaded.
         If Not mlinckok Then txtmsgrecv.Text = "خطأ فى الاتصال بالسيرفر" : Exit Sub
-        If chkautorcv.Checked Then ment("extracode")
+        If chkautorcv.Checked Then syncreceivedrows("extracode")
         linkedtoserver("btnsend")
         If Not mlinckok Then txtmsgsend.Text = "خطأ فى الاتصال بالسيرفر" : Exit Sub
         reloadoptfromdb()

@@ -62,14 +62,15 @@ Public Class ReceiveTests
             Harness.Exec(h.Branch, "insert into main (idname, fname) values (10, 'old10')")
             Harness.Exec(h.Branch, "insert into extracode (id, iddet, fcodeunit) values (71, 1, 'old71'), (90, 1, 'x90')")
             Dim f = h.Start()
-            ' main 10 clashes: ment flags it at head office, and the receive stops before maincolor.
+            ' main 10 clashes: syncreceivedrows flags it at head office, and the receive stops
+            ' before maincolor.
             f.btnrecv.PerformClick()
             Assert.Contains("duplicate key", f.txtmsgrecv.Text)
             Assert.Equal("10 True;11 null", Cells(ho, "select idname, fexported3 from main order by idname"))
             Assert.Equal("10 old10", Cells(h.Branch, "select idname, fname from main"))
             Assert.Equal("0", Cells(h.Branch, "select count(*) from maincolor"))
-            ' Now main 11 and maincolor come; extracode 71 clashes: ment rebuilds the branch's
-            ' extracode from the rows flagged at head office.
+            ' Now main 11 and maincolor come; extracode 71 clashes: syncreceivedrows rebuilds
+            ' the branch's extracode from the rows flagged at head office.
             f.btnrecv.PerformClick()
             Assert.Contains("duplicate key", f.txtmsgrecv.Text)
             Assert.Equal("10 old10;11 m11", Cells(h.Branch, "select idname, fname from main order by idname"))
