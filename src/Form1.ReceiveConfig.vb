@@ -31,7 +31,7 @@ Partial Public Class Form1
                 ' Int drops the fraction, so "90.8" gives 90, and 0 makes ADO.NET wait without limit.
                 cmd.CommandTimeout = 300
                 If IsNumeric(txttimeoutsendrecv.Text) Then
-                    cmd.CommandTimeout = CInt(Int(txttimeoutsendrecv.Text))
+                    cmd.CommandTimeout = Int(txttimeoutsendrecv.Text)
                 End If
                 cmd.Connection = cn
 

@@ -6,7 +6,6 @@ Imports System.ComponentModel
 Partial Public Class Form1
     Inherits System.Windows.Forms.Form
 
-    'Required by the Windows Form Designer
 
     ''' <summary>
     ''' Pushes this branch's rows to the remote database in three separate batches. No transaction
