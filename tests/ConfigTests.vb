@@ -1,4 +1,4 @@
-''' <summary>Job 4, receive branch configuration; job 7, delete persons.</summary>
+''' <summary>Receive branch configuration; delete persons.</summary>
 Public Class ConfigTests
     <Fact>
     Public Sub ReceiveConfigUpdatesAndAddsBranchDataUsersAndPermissions()

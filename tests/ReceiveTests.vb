@@ -1,4 +1,4 @@
-''' <summary>Job 3, receive from head office (btnrecv).</summary>
+''' <summary>Receive from head office (btnrecv).</summary>
 Public Class ReceiveTests
     <Fact>
     Public Sub ReceiveBringsHeadOfficeCatalogueAndFlagsIt()

@@ -1,4 +1,4 @@
-''' <summary>Job 2, send to head office (btnsend).</summary>
+''' <summary>Send to head office (btnsend).</summary>
 Public Class SendTests
     <Fact>
     Public Sub SendCopiesRowsToHeadOfficeAndFlagsThem()

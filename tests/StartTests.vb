@@ -1,6 +1,6 @@
 Imports System.IO
 
-''' <summary>Job 1, the start; job 5, save options; job 6, automatic send and receive; job 8, Esc.</summary>
+''' <summary>The start; save options; automatic send and receive; Esc.</summary>
 Public Class StartTests
     <Fact>
     Public Sub UnreachableHeadOfficeShowsConnectionErrorAndLogs()
